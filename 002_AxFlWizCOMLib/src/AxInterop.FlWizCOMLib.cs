@@ -447,6 +447,14 @@ namespace AxFlWizCOMLib
 			methodAddObject4.Invoke(ocx, paramsArray);
 		}
 
+		/// <summary>
+		/// This overload omits only the options argument, passing Missing as the short form does.
+		/// </summary>
+		public virtual void AddObject(FlWizCOMLib.ObjectType objType, string id, object x, object y, object objData)
+		{
+			AddObject(objType, id, x, y, objData, System.Reflection.Missing.Value);
+		}
+
 		public virtual void AddObject(FlWizCOMLib.ObjectType objType, string id, object x, object y, object objData, object options)
 		{
 			if ((object)ocx == null)
