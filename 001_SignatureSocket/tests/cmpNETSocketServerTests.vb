@@ -49,6 +49,12 @@ Public Class cmpNETSocketServerTests
         Return rec
     End Function
 
+    Private Function ListenAndConnect() As TcpClient
+        m_Server.bConnect(m_iPort)
+        m_Server.ListenForConnection()
+        Return Connect()
+    End Function
+
     ''' <summary>
     ''' Sends sMessage from the client and returns what DataReceived got.
     ''' </summary>
@@ -122,9 +128,7 @@ Public Class cmpNETSocketServerTests
 
     <Fact>
     Public Sub iSend_LongReplyArrivesWhole_NoStreamIsSocketError()
-        m_Server.bConnect(m_iPort)
-        m_Server.ListenForConnection()
-        Using client As TcpClient = Connect()
+        Using client As TcpClient = ListenAndConnect()
             Dim rec As Received = Accept(client, "ask")
             Dim sReply As String = New String("a"c, 5000) & New String("b"c, 5000)
             Assert.Equal(10000, m_Server.iSend(sReply, rec.socketStream))
@@ -138,9 +142,7 @@ Public Class cmpNETSocketServerTests
         Dim sPath As String = Path.GetTempFileName()
         Dim fileBytes() As Byte = Enumerable.Range(0, 6000).Select(Function(i) CByte(i Mod 251)).ToArray()
         File.WriteAllBytes(sPath, fileBytes)
-        m_Server.bConnect(m_iPort)
-        m_Server.ListenForConnection()
-        Using client As TcpClient = Connect()
+        Using client As TcpClient = ListenAndConnect()
             Dim rec As Received = Accept(client, "file")
             Assert.Equal(fileBytes.Length, m_Server.iSendFile(sPath, rec.socketStream))
             Assert.Equal(fileBytes, ReadAll(client, fileBytes.Length))
@@ -151,9 +153,7 @@ Public Class cmpNETSocketServerTests
 
     <Fact>
     Public Sub Listen_ReadsTheNextMessageOfAConnectedClient()
-        m_Server.bConnect(m_iPort)
-        m_Server.ListenForConnection()
-        Using client As TcpClient = Connect()
+        Using client As TcpClient = ListenAndConnect()
             Dim rec As Received = Accept(client, "first")
             Assert.True(m_Server.Listen(rec.socketStream, rec.currentConnectedClient))
             Dim second As Received = Accept(client, "second")
@@ -164,9 +164,7 @@ Public Class cmpNETSocketServerTests
 
     <Fact>
     Public Sub bClientIsConnected_TrueWhileOpen_FalseOnceClosed()
-        m_Server.bConnect(m_iPort)
-        m_Server.ListenForConnection()
-        Dim client As TcpClient = Connect()
+        Dim client As TcpClient = ListenAndConnect()
         Dim rec As Received = Accept(client, "here")
         Assert.True(m_Server.bClientIsConnected(rec.currentConnectedClient))
         client.Close()
@@ -179,9 +177,7 @@ Public Class cmpNETSocketServerTests
 
     <Fact>
     Public Sub bClientClose_And_bSocketClose_NoNewClientAfter()
-        m_Server.bConnect(m_iPort)
-        m_Server.ListenForConnection()
-        Using client As TcpClient = Connect()
+        Using client As TcpClient = ListenAndConnect()
             Dim rec As Received = Accept(client, "bye")
             Assert.True(m_Server.bClientClose(rec.socketStream, rec.currentConnectedClient))
             Assert.Equal(0, client.GetStream().Read(New Byte(9) {}, 0, 10))
