@@ -43,12 +43,6 @@ Public Class cmpNETSocketServerTests
         Return client
     End Function
 
-    Private Function NextReceived() As Received
-        Dim rec As Received = Nothing
-        Assert.True(m_qReceived.TryTake(rec, 10000), "DataReceived was not raised")
-        Return rec
-    End Function
-
     Private Function ListenAndConnect() As TcpClient
         m_Server.bConnect(m_iPort)
         m_Server.ListenForConnection()
@@ -59,14 +53,12 @@ Public Class cmpNETSocketServerTests
     ''' Sends sMessage from the client and returns what DataReceived got.
     ''' </summary>
     Private Function Accept(ByVal client As TcpClient, ByVal sMessage As String) As Received
-        Send(client, sMessage)
-        Return NextReceived()
-    End Function
-
-    Private Shared Sub Send(ByVal client As TcpClient, ByVal sMessage As String)
         Dim b_data() As Byte = Encoding.Default.GetBytes(sMessage)
         client.GetStream().Write(b_data, 0, b_data.Length)
-    End Sub
+        Dim rec As Received = Nothing
+        Assert.True(m_qReceived.TryTake(rec, 10000), "DataReceived was not raised")
+        Return rec
+    End Function
 
     Private Shared Function ReadAll(ByVal client As TcpClient, ByVal iCount As Integer) As Byte()
         Dim byteList As New List(Of Byte)
