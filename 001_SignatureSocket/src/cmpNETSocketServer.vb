@@ -298,8 +298,9 @@ Public Class cmpNETSocketServer
     End Function
     Public Function bIsConnected() As Boolean
         If m_Socket IsNot Nothing Then
-            ' This reports the listener socket's own Connected flag, not that of any client.
-            Return m_Socket.Server.Connected
+            ' A listening socket is never Connected: it is bound from a successful bConnect until
+            ' bSocketClose, which gives the listener a fresh unbound socket.
+            Return m_Socket.Server.IsBound
         Else
             Return False
         End If

@@ -82,6 +82,7 @@ Public Class cmpNETSocketServerTests
     <Fact>
     Public Sub bConnect_ListensWithOrWithoutAnAddress()
         Assert.True(m_Server.bConnect(m_iPort))
+        Assert.True(m_Server.bIsConnected())
         Connect().Close()
 
         Dim other As New cmpNETSocketServer
@@ -175,6 +176,7 @@ Public Class cmpNETSocketServerTests
             Assert.Equal(0, client.GetStream().Read(New Byte(9) {}, 0, 10))
         End Using
         Assert.True(m_Server.bSocketClose())
+        Assert.False(m_Server.bIsConnected())
         Assert.Throws(Of SocketException)(Function() Connect())
     End Sub
 
