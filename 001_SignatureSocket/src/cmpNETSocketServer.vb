@@ -241,8 +241,8 @@ Public Class cmpNETSocketServer
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
-            ' Only the designer container is disposed here; the listener is stopped by
-            ' bSocketClose.
+            ' The listener is stopped too, so the port is freed without a prior bSocketClose.
+            If disposing Then bSocketClose()
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
@@ -326,14 +326,11 @@ Public Class cmpNETSocketServer
             If m_Socket IsNot Nothing Then
                 If currentConnectedClient IsNot Nothing Then
 
-                    ' Nothing is closed if the client already reports disconnected, yet the
-                    ' function still returns True.
-                    If currentConnectedClient.Connected Then
-                        socketStream.Close()
-                        currentConnectedClient.Close()
-                        ' The parameter is ByVal, so the caller's reference is unchanged.
-                        currentConnectedClient = Nothing
-                    End If
+                    ' Closed even when the peer has already gone, so the handle is released.
+                    socketStream.Close()
+                    currentConnectedClient.Close()
+                    ' The parameter is ByVal, so the caller's reference is unchanged.
+                    currentConnectedClient = Nothing
                 End If
             End If
 
