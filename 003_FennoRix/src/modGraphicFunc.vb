@@ -38,6 +38,7 @@ Module modGraphicFunc
         ' Clearing to white fills the borders and any transparent pixels of the source.
         g.Clear(Color.White)
         g.DrawImage(image__1, posX, posY, newWidth, newHeigth)
+        g.Dispose()
         Dim info As System.Drawing.Imaging.ImageCodecInfo() = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
         Dim encoderParameters As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
         encoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, 100L)
@@ -46,6 +47,7 @@ Module modGraphicFunc
         ' before saving over the same path.
         image__1.Dispose()
         thumb.Save(sFilePath, Imaging.ImageFormat.Bmp)
+        thumb.Dispose()
     End Sub
 
 End Module
