@@ -76,8 +76,8 @@ Public Class frmFirma
     End Sub
 
     ''' <summary>
-    ''' Blocking entry point. It waits until a pad handler or Abort sets objRes, and DoEvents keeps
-    ''' the form and its Cancel button responsive meanwhile.
+    ''' Blocking entry point. It waits until a pad handler, the Cancel button, a failed connection
+    ''' or Abort sets objRes, and DoEvents keeps the form and its Cancel button responsive meanwhile.
     ''' </summary>
     Public Sub Start()
         Me.m_bSocket = True
@@ -128,8 +128,8 @@ Public Class frmFirma
     End Sub
 
     ''' <summary>
-    ''' Holds the id of the pad button that ended the wait, or "Cancel" from Abort. Start loops
-    ''' while it is Nothing.
+    ''' Holds the id of the pad button that ended the wait, or "Cancel" from Abort, the form's
+    ''' Cancel button, or a pad that cannot be used. Start loops while it is Nothing.
     ''' </summary>
     Dim objRes As Object = Nothing
 
@@ -154,11 +154,12 @@ Public Class frmFirma
             print("Non si sta aspettando alcuna firma.")
             If Me.m_bSocket = False Then Me.Close()
         End If
+        objRes = "Cancel"
     End Sub
 
     ''' <summary>
     ''' The reported pad width selects the layout, and only the widths 396, 640, 800 and 320 are
-    ''' recognised.
+    ''' recognised; any other width disconnects the pad.
     ''' </summary>
     Private Sub startWizard()
         print("Avvio Tavola...")
@@ -167,6 +168,9 @@ Public Class frmFirma
         If bRes = True Then
             ScriptIsRunning = True
             print("Tavola: " & WizCtl.PadWidth & " x " & WizCtl.PadHeight)
+            Pad.TextFont?.Dispose()
+            Pad.ButtonFont?.Dispose()
+            Pad.SigLineFont?.Dispose()
             Select Case WizCtl.PadWidth
                 Case 396
                     Pad = initializePad("STU-300", 60, 200, 200, 8, 8, 16, 70)
@@ -178,6 +182,9 @@ Public Class frmFirma
                     Pad = initializePad("STU-430 or ePad", 100, 130, 150, 10, 12, 16, 110)
                 Case Else
                     print("Nessun device compatibile trovato.")
+                    Call closeWizard()
+                    objRes = "Cancel"
+                    Exit Sub
             End Select
             print(Pad.Model)
             If bGdpr = True Then
@@ -187,12 +194,13 @@ Public Class frmFirma
             End If
         Else
             print("Impossibile connettersi alla tavola.")
+            objRes = "Cancel"
         End If
     End Sub
 
     ''' <summary>
     ''' An empty sFilPath falls back to sign.bmp beside the executable. A path whose folder is
-    ''' missing shows an error and returns before closeWizard, leaving p_iRes as it was.
+    ''' missing shows an error, closes the pad and returns, leaving p_iRes as it was.
     ''' </summary>
     Private Sub scriptCompleted()
         print("Salvataggio Firma...")
@@ -203,6 +211,7 @@ Public Class frmFirma
                 sPath = sFilPath
             Else
                 MessageBox.Show("La path indicata per la firma non esiste.", "Path inesistente.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Call closeWizard()
                 Exit Sub
             End If
         Else
