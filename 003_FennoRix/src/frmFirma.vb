@@ -437,7 +437,7 @@ Public Class frmFirma
     End Function
 
     ''' <summary>
-    ''' Same layout as Firma but bound to FirmaFirmaGdpr_Handler, so a change to one screen has to
+    ''' Same layout as Firma but bound to FirmaGdpr_Handler, so a change to one screen has to
     ''' be copied to the other.
     ''' </summary>
     Private Sub FirmaGdpr()
@@ -469,7 +469,7 @@ Public Class frmFirma
             WizCtl.AddObject(ObjectType.ObjectButton, "OK", "right", "bottom", "OK", Pad.buttonWith)
         End If
 
-        Callback.EventHandler = AddressOf FirmaFirmaGdpr_Handler
+        Callback.EventHandler = AddressOf FirmaGdpr_Handler
         WizCtl.SetEventHandler(Callback)
         WizCtl.Display()
     End Sub
@@ -477,7 +477,7 @@ Public Class frmFirma
     ''' <summary>
     ''' Unlike Firma_Handler, an unknown id here leaves objRes unset, so a Start wait continues.
     ''' </summary>
-    Private Function FirmaFirmaGdpr_Handler(ByVal clt As Object, ByVal id As Object, ByVal type As Object) As Object
+    Private Function FirmaGdpr_Handler(ByVal clt As Object, ByVal id As Object, ByVal type As Object) As Object
         If id = "OK" Then
             objRes = id
             Call scriptCompleted()
