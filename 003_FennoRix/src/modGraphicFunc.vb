@@ -12,7 +12,7 @@ Module modGraphicFunc
     ''' 200 x 100 at (0, 25).
     ''' </summary>
     Public Sub resizeImage(sFilePath As String, canvasWidth As Integer, canvasHeight As Integer, originalWidth As Integer, originalHeight As Integer)
-        Dim image__1 As System.Drawing.Image = System.Drawing.Image.FromFile(sFilePath)
+        Dim sourceImage As System.Drawing.Image = System.Drawing.Image.FromFile(sFilePath)
         Dim thumb As System.Drawing.Image = New System.Drawing.Bitmap(canvasWidth, canvasHeight)
         Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(thumb)
         g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
@@ -21,14 +21,14 @@ Module modGraphicFunc
         g.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality
 
         'figure out the ratio 
-        Dim ratioX As Double = CDbl(canvasWidth) / CDbl(originalWidth)
+        Dim ratioX As Double = canvasWidth / originalWidth
         'New width/old width 
-        Dim ratioY As Double = CDbl(canvasHeight) / CDbl(originalHeight)
+        Dim ratioY As Double = canvasHeight / originalHeight
         'New height/old height 
         'use whichever multiplier is smaller 
         Dim ratio As Double = IIf(ratioX < ratioY, ratioX, ratioY)
         'now we can get the new height and width 
-        Dim newHeigth As Integer = Convert.ToInt32(originalHeight * ratio)
+        Dim newHeight As Integer = Convert.ToInt32(originalHeight * ratio)
         Dim newWidth As Integer = Convert.ToInt32(originalWidth * ratio)
         'Now calculate the X,Y position of the upper-left corner 
         '(one of these will always be zero) 
@@ -37,15 +37,12 @@ Module modGraphicFunc
         Dim posY As Integer = Convert.ToInt32((canvasHeight - (originalHeight * ratio)) / 2)
         ' Clearing to white fills the borders and any transparent pixels of the source.
         g.Clear(Color.White)
-        g.DrawImage(image__1, posX, posY, newWidth, newHeigth)
+        g.DrawImage(sourceImage, posX, posY, newWidth, newHeight)
         g.Dispose()
-        Dim info As System.Drawing.Imaging.ImageCodecInfo() = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
-        Dim encoderParameters As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
-        encoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Quality, 100L)
 
         ' Image.FromFile keeps the file locked until disposed, so the source must be released
         ' before saving over the same path.
-        image__1.Dispose()
+        sourceImage.Dispose()
         thumb.Save(sFilePath, Imaging.ImageFormat.Bmp)
         thumb.Dispose()
     End Sub
