@@ -441,7 +441,7 @@ Public Class cmpNETSocketServer
         ' The upper bound is 4096, so the buffer holds 4097 bytes.
         Dim byteBuffer(4096) As Byte
         Dim byteList As New Generic.List(Of Byte)
-        Dim num = -1
+        Dim iBytesRead = -1
         Try
             Console.Write("Waiting for a connection... ")
             ' Accepts exactly one client per ListenForConnection call and blocks this thread until
@@ -452,10 +452,10 @@ Public Class cmpNETSocketServer
             socketStream.ReadTimeout = 30000
             socketStream.WriteTimeout = 50000
             Dim iLen As Integer = 0
-            Dim sDate As DateTime = DateTime.Now
+            Dim dtStart As DateTime = DateTime.Now
             Try
                 iLen = 0
-                sDate = DateTime.Now
+                dtStart = DateTime.Now
                 Do
                     Array.Clear(byteBuffer, 0, byteBuffer.Length)
                     If (IsNothing(socketStream)) Or IsNothing(m_Socket) Then
@@ -464,15 +464,15 @@ Public Class cmpNETSocketServer
                     ' Reading stops once DataAvailable is false, so a message split across slow
                     ' packets may be delivered as separate bursts; a Read returning 0 when the
                     ' peer closes adds nothing and ends the loop.
-                    num = socketStream.Read(byteBuffer, 0, byteBuffer.Length)
-                    iLen += num
-                    For idx As Integer = 0 To num - 1
+                    iBytesRead = socketStream.Read(byteBuffer, 0, byteBuffer.Length)
+                    iLen += iBytesRead
+                    For idx As Integer = 0 To iBytesRead - 1
                         byteList.Add(byteBuffer(idx))
                     Next
                     ' The 15-second cap is checked only after Read returns, so a Read that blocks
                     ' can stretch a burst to the 30-second ReadTimeout, whose exception lands in
                     ' the catch below.
-                    If DateDiff(DateInterval.Second, sDate, DateTime.Now) > 15 Then
+                    If DateDiff(DateInterval.Second, dtStart, DateTime.Now) > 15 Then
                         Exit Do
                     End If
                 Loop While socketStream.DataAvailable
@@ -509,24 +509,24 @@ Public Class cmpNETSocketServer
     End Function
     Private Sub Handle_Listen(ByVal socketStream As NetworkStream, ByVal currConnectedClient As TcpClient)
         Dim byteList As New Generic.List(Of Byte)
-        Dim num = -1
+        Dim iBytesRead = -1
         If socketStream.CanRead Then
             Try
                 Dim byteBuffer(4096) As Byte
                 Try
                     Dim iLen As Integer = 0
-                    Dim sDate As DateTime = DateTime.Now
+                    Dim dtStart As DateTime = DateTime.Now
                     Do
                         Array.Clear(byteBuffer, 0, byteBuffer.Length)
                         If (IsNothing(socketStream)) Or IsNothing(m_Socket) Then
                             Exit Do
                         End If
-                        num = socketStream.Read(byteBuffer, 0, byteBuffer.Length)
-                        iLen += num
-                        For idx As Integer = 0 To num - 1
+                        iBytesRead = socketStream.Read(byteBuffer, 0, byteBuffer.Length)
+                        iLen += iBytesRead
+                        For idx As Integer = 0 To iBytesRead - 1
                             byteList.Add(byteBuffer(idx))
                         Next
-                        If DateDiff(DateInterval.Second, sDate, DateTime.Now) > 15 Then
+                        If DateDiff(DateInterval.Second, dtStart, DateTime.Now) > 15 Then
                             Exit Do
                         End If
                     Loop While socketStream.DataAvailable Or iLen < m_byteToReceive
