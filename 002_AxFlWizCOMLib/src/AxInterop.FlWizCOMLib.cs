@@ -45,11 +45,9 @@ namespace AxFlWizCOMLib
 
 				// Hook up the multicaster event as the event sink
 
-				object temp1 = ocx;
-				object temp2 = eventMulticaster;
 				// Any failure here, including a null ocx, is swallowed and leaves cookie null, so
 				// the pad's events are then simply never raised.
-				this.cookie = new AxHost.ConnectionPointCookie(temp1, temp2, typeof(FlWizCOMLib._IWizCtlEvents));
+				this.cookie = new AxHost.ConnectionPointCookie(ocx, eventMulticaster, typeof(FlWizCOMLib._IWizCtlEvents));
 			}
 			catch (Exception)
 			{
@@ -105,7 +103,7 @@ namespace AxFlWizCOMLib
 			{
 				// Before the control exists, or while its properties are not yet valid, the value
 				// cached on the base class is returned instead.
-				if ((object)ocx != null && this.PropsValid())
+				if (ocx != null && this.PropsValid())
 				{
 					return GetColorFromOleColor(ocx.BackColor);
 				}
@@ -116,11 +114,9 @@ namespace AxFlWizCOMLib
 				// The base value is set first so it survives when there is no control yet and can
 				// be returned by the getter's fallback.
 				base.BackColor = value;
-				if ((object)ocx != null)
+				if (ocx != null)
 				{
-					// The control takes an OLE colour as an unsigned value, so the signed OLE
-					// colour is reinterpreted as uint.
-					ocx.BackColor = (uint)GetOleColorFromColor(value);
+					ocx.BackColor = GetOleColorFromColor(value);
 				}
 			}
 		}
@@ -131,7 +127,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("BorderStyle", ActiveXInvokeKind.PropertyGet);
 				}
@@ -139,7 +135,7 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("BorderStyle", ActiveXInvokeKind.PropertySet);
 				}
@@ -153,7 +149,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("BorderWidth", ActiveXInvokeKind.PropertyGet);
 				}
@@ -161,7 +157,7 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("BorderWidth", ActiveXInvokeKind.PropertySet);
 				}
@@ -176,7 +172,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("BorderColor", ActiveXInvokeKind.PropertyGet);
 				}
@@ -186,11 +182,11 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("BorderColor", ActiveXInvokeKind.PropertySet);
 				}
-				ocx.BorderColor = (uint)(GetOleColorFromColor(value));
+				ocx.BorderColor = GetOleColorFromColor(value);
 			}
 		}
 
@@ -200,7 +196,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("BorderVisible", ActiveXInvokeKind.PropertyGet);
 				}
@@ -208,7 +204,7 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("BorderVisible", ActiveXInvokeKind.PropertySet);
 				}
@@ -225,7 +221,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx != null && this.PropsValid())
+				if (ocx != null && this.PropsValid())
 				{
 					return GetFontFromIFont(ocx.Font);
 				}
@@ -236,7 +232,7 @@ namespace AxFlWizCOMLib
 				// As with BackColor, the managed font is kept on the base so the getter can fall
 				// back to it before the control is available.
 				base.Font = value;
-				if ((object)ocx != null)
+				if (ocx != null)
 				{
 					// The control expects an OLE font, so the managed font is converted before it
 					// is assigned.
@@ -252,7 +248,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("InkingPad", ActiveXInvokeKind.PropertyGet);
 				}
@@ -266,7 +262,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("EnableWizardDisplay", ActiveXInvokeKind.PropertyGet);
 				}
@@ -274,7 +270,7 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("EnableWizardDisplay", ActiveXInvokeKind.PropertySet);
 				}
@@ -288,7 +284,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("PadWidth", ActiveXInvokeKind.PropertyGet);
 				}
@@ -296,7 +292,7 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("PadWidth", ActiveXInvokeKind.PropertySet);
 				}
@@ -310,7 +306,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("PadHeight", ActiveXInvokeKind.PropertyGet);
 				}
@@ -318,7 +314,7 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("PadHeight", ActiveXInvokeKind.PropertySet);
 				}
@@ -332,7 +328,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("Zoom", ActiveXInvokeKind.PropertyGet);
 				}
@@ -340,11 +336,11 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("Zoom", ActiveXInvokeKind.PropertySet);
 				}
-				ocx.Zoom = (float)value;
+				ocx.Zoom = value;
 			}
 		}
 
@@ -356,7 +352,7 @@ namespace AxFlWizCOMLib
 			// This property can only be set; there is no getter to read the value back.
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("Properties", ActiveXInvokeKind.PropertySet);
 				}
@@ -370,7 +366,7 @@ namespace AxFlWizCOMLib
 		{
 			get
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("Licence", ActiveXInvokeKind.PropertyGet);
 				}
@@ -378,7 +374,7 @@ namespace AxFlWizCOMLib
 			}
 			set
 			{
-				if ((object)ocx == null)
+				if (ocx == null)
 				{
 					throw new AxHost.InvalidActiveXStateException("Licence", ActiveXInvokeKind.PropertySet);
 				}
@@ -388,18 +384,16 @@ namespace AxFlWizCOMLib
 		
 		public virtual bool PadConnect()
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("PadConnect", ActiveXInvokeKind.MethodInvoke);
 			}
-			bool ret = ocx.PadConnect();
-
-			return ret;
+			return ocx.PadConnect();
 		}
 
 		public virtual void PadDisconnect()
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("PadDisconnect", ActiveXInvokeKind.MethodInvoke);
 			}
@@ -409,7 +403,7 @@ namespace AxFlWizCOMLib
 
 		public virtual void Reset()
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("Reset", ActiveXInvokeKind.MethodInvoke);
 			}
@@ -423,25 +417,24 @@ namespace AxFlWizCOMLib
 		/// </summary>
 		public virtual void AddObject(FlWizCOMLib.ObjectType objType, string id, object x, object y)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("AddObject", ActiveXInvokeKind.MethodInvoke);
 			}
 
 			object[] paramsArray = new object[6];
-			paramsArray[0] = (object)objType;
-			paramsArray[1] = (object)id;
-			paramsArray[2] = (object)x;
-			paramsArray[3] = (object)y;
+			paramsArray[0] = objType;
+			paramsArray[1] = id;
+			paramsArray[2] = x;
+			paramsArray[3] = y;
 			// Slots five and six hold Missing so reflection treats those optional arguments as not
 			// supplied instead of passing null.
-			paramsArray[4] = (object)System.Reflection.Missing.Value;
-			paramsArray[5] = (object)System.Reflection.Missing.Value;
+			paramsArray[4] = System.Reflection.Missing.Value;
+			paramsArray[5] = System.Reflection.Missing.Value;
 
 			// The method is called through reflection on the interface type, because a direct C#
 			// call has to give all six arguments.
-			System.Type type1 = typeof(FlWizCOMLib.IWizCtl2);
-			System.Reflection.MethodInfo methodAddObject4 = type1.GetMethod("AddObject");
+			System.Reflection.MethodInfo methodAddObject4 = typeof(FlWizCOMLib.IWizCtl2).GetMethod("AddObject");
 			// Exceptions thrown by the control arrive wrapped in TargetInvocationException, not
 			// directly as in the six-argument overload.
 			methodAddObject4.Invoke(ocx, paramsArray);
@@ -457,7 +450,7 @@ namespace AxFlWizCOMLib
 
 		public virtual void AddObject(FlWizCOMLib.ObjectType objType, string id, object x, object y, object objData, object options)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("AddObject", ActiveXInvokeKind.MethodInvoke);
 			}
@@ -472,24 +465,23 @@ namespace AxFlWizCOMLib
 		public virtual void AddPrimitive(FlWizCOMLib.PrimitiveType primType, object x1, object y1, object x2,
 			object y2)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("AddPrimitive", ActiveXInvokeKind.MethodInvoke);
 			}
 
 			object[] paramsArray = new object[7];
-			paramsArray[0] = (object)primType;
-			paramsArray[1] = (object)x1;
-			paramsArray[2] = (object)y1;
-			paramsArray[3] = (object)x2;
-			paramsArray[4] = (object)y2;
+			paramsArray[0] = primType;
+			paramsArray[1] = x1;
+			paramsArray[2] = y1;
+			paramsArray[3] = x2;
+			paramsArray[4] = y2;
 			// The last two of the seven slots stay Missing so the optional primData and options
 			// arguments are omitted.
-			paramsArray[5] = (object)System.Reflection.Missing.Value;
-			paramsArray[6] = (object)System.Reflection.Missing.Value;
+			paramsArray[5] = System.Reflection.Missing.Value;
+			paramsArray[6] = System.Reflection.Missing.Value;
 
-			System.Type type1 = typeof(FlWizCOMLib.IWizCtl2);
-			System.Reflection.MethodInfo methodAddPrimitive5 = type1.GetMethod("AddPrimitive");
+			System.Reflection.MethodInfo methodAddPrimitive5 = typeof(FlWizCOMLib.IWizCtl2).GetMethod("AddPrimitive");
 			// Errors from this call also come back wrapped in TargetInvocationException.
 			methodAddPrimitive5.Invoke(ocx, paramsArray);
 		}
@@ -497,7 +489,7 @@ namespace AxFlWizCOMLib
 		public virtual void AddPrimitive(FlWizCOMLib.PrimitiveType primType, object x1, object y1, object x2,
 			object y2, object primData, object options)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("AddPrimitive", ActiveXInvokeKind.MethodInvoke);
 			}
@@ -507,18 +499,16 @@ namespace AxFlWizCOMLib
 
 		public virtual object GetObjectState(string id)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("GetObjectState", ActiveXInvokeKind.MethodInvoke);
 			}
-			object ret = ocx.GetObjectState(id);
-
-			return ret;
+			return ocx.GetObjectState(id);
 		}
 
 		public virtual void SetEventHandler(object handler)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("SetEventHandler", ActiveXInvokeKind.MethodInvoke);
 			}
@@ -528,7 +518,7 @@ namespace AxFlWizCOMLib
 
 		public virtual void Display()
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("Display", ActiveXInvokeKind.MethodInvoke);
 			}
@@ -538,7 +528,7 @@ namespace AxFlWizCOMLib
 
 		public virtual void FireClick(string id)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("FireClick", ActiveXInvokeKind.MethodInvoke);
 			}
@@ -548,13 +538,11 @@ namespace AxFlWizCOMLib
 		
 		public virtual object GetProperty(string name)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("GetProperty", ActiveXInvokeKind.MethodInvoke);
 			}
-			object ret = ocx.GetProperty(name);
-
-			return ret;
+			return ocx.GetProperty(name);
 		}
 
 		/// <summary>
@@ -563,13 +551,11 @@ namespace AxFlWizCOMLib
 		/// </summary>
 		public virtual bool SetProperty(string name, object value)
 		{
-			if ((object)ocx == null)
+			if (ocx == null)
 			{
 				throw new AxHost.InvalidActiveXStateException("SetProperty", ActiveXInvokeKind.MethodInvoke);
 			}
-			bool ret = ocx.SetProperty(name, value);
-
-			return ret;
+			return ocx.SetProperty(name, value);
 		}
 
 		public event _IWizCtlEvents_PadEventEventHandler PadEvent
@@ -667,10 +653,9 @@ namespace AxFlWizCOMLib
 
 		public virtual void PadEvent(object wizCtl, string id, object eventType)
 		{
-			_IWizCtlEvents_PadEventEvent localArgs = new _IWizCtlEvents_PadEventEvent(wizCtl, id, eventType);
 			// The sender is the managed host, not wizCtl; the control's own reference is still
 			// there in the args as wizCtl.
-			parent.RaiseOnPadEvent(parent, localArgs);
+			parent.RaiseOnPadEvent(parent, new _IWizCtlEvents_PadEventEvent(wizCtl, id, eventType));
 		}
 	}
 
